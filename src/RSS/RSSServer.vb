@@ -137,7 +137,7 @@ Namespace RSS
                     ReDim buff(buflen - 1)
                     ' The separator is set once when the buffer is allocated. Later copies stop 2
                     ' bytes short of the end and never overwrite it.
-                    Array.Copy(fefe, 0, intbuff2, intbuff2.Length - 2, 2)
+                    Array.Copy(RSSBase.fefe, 0, intbuff2, intbuff2.Length - 2, 2)
                     printf("RSS.RSSServer.spectrum - chan count %d; rcvrs x cc %d; byte len %d", ExportedChannelCount, buflen, bytelen)
                 End If
                 If value.Length <> buflen Then
