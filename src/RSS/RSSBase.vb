@@ -68,13 +68,13 @@ Namespace RSS
             If Not My.Computer.FileSystem.DirectoryExists(x) Then
                 My.Computer.FileSystem.CreateDirectory(x)
             End If
-            ' The result has the form path\yyMM\yyMMdd\yyMMddhhmmss plus ext. An empty path makes
+            ' The result has the form path\yyMM\yyMMdd\yyMMddHHmmss plus ext. An empty path makes
             ' it relative to the current directory.
             x = My.Computer.FileSystem.CombinePath(x, curtime.ToString("yyMMdd"))
             If Not My.Computer.FileSystem.DirectoryExists(x) Then
                 My.Computer.FileSystem.CreateDirectory(x)
             End If
-            x = My.Computer.FileSystem.CombinePath(x, curtime.ToString("yyMMddhhmmss") & ext)
+            x = My.Computer.FileSystem.CombinePath(x, curtime.ToString("yyMMddHHmmss") & ext)
             Return x
         End Function
 

@@ -5,12 +5,12 @@ Public Class SPSMerge
     Public Sub subtractbackground(limits As Integer())
         'subtract average from each row
         With writer
-            Dim count As Integer = limits(1) - limits(2) + 1
+            Dim count As Integer = limits(1) - limits(0) + 1
             Dim avg(.naxis2 - 1) As Single
             For k = 0 To .naxis2 - 1
                 Dim avgk As Single = 0.0
                 For j = 0 To count - 1
-                    avgk += .data(j)(k)
+                    avgk += .data(limits(0) + j)(k)
                 Next
                 avg(k) = avgk
             Next

@@ -41,6 +41,8 @@ Namespace RSS
                 p1 = .ReadChars(10) '5s2s3s 
                 t1 = .ReadDouble() 'VLA z
                 t2 = .ReadDouble()
+                dateobs = New Date(1899, 12, 30).AddDays(t1)
+                dateend = New Date(1899, 12, 30).AddDays(t2)
                 ' Provisional only. The frequencies are taken again from the descriptor below.
                 freqcent = 0.5 * (t1 + t2)
                 freqspan = t2 - t1
@@ -105,6 +107,8 @@ Namespace RSS
                     ' order and channel order.
                     Array.Reverse(buff)
                     Buffer.BlockCopy(buff, 0, result, 0, 2 * receivercount * naxis2)
+                    ' Skips the FE FE that ends each row.
+                    binReader.ReadBytes(2)
                     currentspectrum += 1
                     Return result
                 Else

@@ -46,9 +46,12 @@ Namespace RSS
                     Next
                 End If
                 naxis1var = value
-                ' After shrinking a circular buffer, the write position must stay inside the rows.
+                ' After shrinking, the write position must stay inside the rows: a circular buffer
+                ' starts over, a linear one is full.
                 If circular AndAlso currentspectrum >= naxis1 Then
                     currentspectrum = 0
+                ElseIf currentspectrum > naxis1 Then
+                    currentspectrum = naxis1
                 End If
 
             End Set
