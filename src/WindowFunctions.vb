@@ -28,12 +28,12 @@ Public Class WindowFunctions
         N = Nval
         Select Case t
             Case wfType.Hanning : coeff = {0.5, 0.5}
-            Case wfType.Hamming : coeff = {0.54, -0.46}
+            Case wfType.Hamming : coeff = {0.54, 0.46}
             Case wfType.Blackman : coeff = {0.4265907136715391, 0.4965606190885641, 0.07684866723989682}
             Case wfType.Nuttall : coeff = {0.355768, 0.487396, 0.144232, 0.012604}
             Case wfType.BlackmanNuttall : coeff = {0.3635819, 0.4891775, 0.1365995, 0.0106411}
             Case wfType.BlackmanHarris : coeff = {0.35875, 0.48829, 0.14128, 0.01168}
-            Case wfType.FlatTop
+            Case wfType.FlatTop : coeff = {0.21557895, 0.41663158, 0.277263158, 0.083578947, 0.006947368}
         End Select
 
         'Calculate window weights in normalized frequency

@@ -615,8 +615,9 @@ Module Module1
                 If s1.StartsWith("0") Then fillchar = "0"c
                 ' Width and precision come from one number: "8.3" gives width 8 and precision 3.
                 If s1 <> "" Then width = Math.Floor(CDbl(s1))
-                ' One position is taken off the width to leave room for the '+' sign added later.
-                If pluswith Then width -= 1
+                ' One position is taken off the width, where there is one, to leave room for the '+'
+                ' sign added later.
+                If pluswith AndAlso width > 0 Then width -= 1
                 If s1.Contains(".") Then precision = CInt(s1.Substring(s1.IndexOf("."c) + 1))
             End If
             t = splitstr.Substring(k + 1)
