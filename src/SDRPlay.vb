@@ -619,4 +619,145 @@ Public Class SDRPlay
             End If
         End Set
     End Property
+
+    ''' <summary>
+    ''' Streams spectra from the device to the sink that datasink names, for StreamingDuration ms or
+    ''' until devconfig.do_exit is set. A spectrum comes back from spec threads - 1 calls after its
+    ''' frames went in, so the first threads - 1 calls give nothing to send.
+    ''' </summary>
+    Public Sub run(ByRef devconfig As rspConfig, ByVal obs As ObservatoryData, ByVal inttime As Double, ByVal threads As Integer, ByVal port As Integer, ByVal path As String, ByVal tapspath As String)
+        Dim kf As Integer = 1
+        If devconfig.pfb Then kf = k
+        spec = New SpectralProcessing(N, threads, inttime, kf, 4, tapspath)
+        spec.WindowFlag = windowflag
+
+        ' One integration time of frames, at least the k frames the filter needs. Each slot of the
+        ' pipeline has its own byte buffer and result array, which the worker uses after run returns.
+        Dim frames As Integer = Math.Max(CInt(inttime * SampleRate / N), kf)
+        Dim frame(frames * N2 - 1) As Short
+        Dim bytebuf(threads - 1)() As Byte
+        Dim results(threads - 1)() As Double
+        Dim i, j, slot, calls As Integer
+        For i = 0 To threads - 1
+            ReDim bytebuf(i)(2 * frame.Length - 1), results(i)(N - 1)
+        Next
+        Dim xi(samplesperpacket - 1), xq(samplesperpacket - 1) As Short
+        Dim firstsample As UInteger
+        Dim grchanged, rfchanged, fschanged As Integer
+
+        ' Switched antennas send A's channels, then B's, as two receivers.
+        Dim receivers As Integer = 1
+        Dim rt As RSS.ReceiverType = RSS.ReceiverType.SingleReceiver
+        If SwitchedAntennas Then
+            receivers = 2
+            rt = RSS.ReceiverType.DualReceiver
+        End If
+        Dim count As Integer = recordindexend - recordindexstart + 1
+        Dim df As Double = SampleRate / N
+        Dim f1 As Double = frequency - SampleRate / 2 + recordindexstart * df
+        Dim f2 As Double = frequency - SampleRate / 2 + recordindexend * df
+        Dim values(count * receivers - 1) As Double
+        Dim background(count * receivers - 1) As Double
+        Dim backgroundspectra As Integer = 0
+        Dim sidvalues(count - 1) As Double
+
+        Dim server As RSS.RSSServer = Nothing
+        Dim writer As RSS.SPSWriter = Nothing
+        Dim sidlog As SID = Nothing
+        Select Case datasink
+            Case DataSinkType.RSS
+                server = New RSS.RSSServer(port, count, df, 0.5 * (f1 + f2), 0, rt, c)
+                server.WaitForConnection(devconfig.do_exit)
+            Case DataSinkType.SPS
+                writer = New RSS.SPSWriter(CInt(StreamingDuration / 1000 / inttime), count, False, c, receivers)
+                writer.dateobs = DateTime.UtcNow
+                writer.freqcent = 0.5 * (f1 + f2)
+                writer.freqspan = f2 - f1
+            Case DataSinkType.SID
+                sidlog = New SID(f1, f2, count, path, inttime, obs)
+        End Select
+
+        If SwitchedAntennas Then Antenna = mir_sdr_RSPII_AntennaSelectT.mir_sdr_RSPII_ANTENNA_A
+        Dim starttime As Date = Now
+        Dim elapsed As Double = 0
+        Dim spectrum() As Double
+        Do While elapsed < StreamingDuration AndAlso Not devconfig.do_exit
+            ' Interleaved I and Q; the samples of the last packet past the buffer's end are dropped.
+            j = 0
+            While j < frame.Length
+                mir_sdr_ReadPacket(xi, xq, firstsample, grchanged, rfchanged, fschanged)
+                For i = 0 To Math.Min(samplesperpacket, (frame.Length - j) \ 2) - 1
+                    frame(j) = xi(i)
+                    frame(j + 1) = xq(i)
+                    j += 2
+                Next
+            End While
+            slot = calls Mod threads
+            Buffer.BlockCopy(frame, 0, bytebuf(slot), 0, bytebuf(slot).Length)
+            spectrum = spec.run(bytebuf(slot), results(slot))
+            ' j is the call whose frames the returned spectrum holds.
+            j = calls - threads + 1
+            calls += 1
+
+            If SwitchedAntennas Then
+                If calls Mod 2 = 0 Then
+                    Antenna = mir_sdr_RSPII_AntennaSelectT.mir_sdr_RSPII_ANTENNA_A
+                Else
+                    Antenna = mir_sdr_RSPII_AntennaSelectT.mir_sdr_RSPII_ANTENNA_B
+                End If
+                For i = 1 To CInt(Math.Ceiling(switchedpausesamples / samplesperpacket))
+                    mir_sdr_ReadPacket(xi, xq, firstsample, grchanged, rfchanged, fschanged)
+                Next
+            End If
+
+            If j >= 0 Then
+                ' FFTW gives DC first: bin (i + N/2) Mod N is at frequency - SampleRate/2 + i * df.
+                For i = 0 To count - 1
+                    values((j Mod receivers) * count + i) = spectrum((recordindexstart + i + N \ 2) Mod N)
+                    If LogScale Then values((j Mod receivers) * count + i) = RSS.RSSBase.dB(values((j Mod receivers) * count + i))
+                Next
+            End If
+
+            If j >= 0 AndAlso j Mod receivers = receivers - 1 Then
+                If devconfig.backgroundsubtraction AndAlso backgroundspectra < backgroundaveragecount Then
+                    ' The first backgroundaveragecount spectra make the background and are not sent.
+                    For i = 0 To values.Length - 1
+                        background(i) += values(i) / backgroundaveragecount
+                    Next
+                    backgroundspectra += 1
+                Else
+                    If devconfig.backgroundsubtraction Then
+                        For i = 0 To values.Length - 1
+                            values(i) -= background(i)
+                        Next
+                    End If
+                    Select Case datasink
+                        Case DataSinkType.RSS
+                            server.spectrum(Offset, RSSScale) = values
+                        Case DataSinkType.SPS
+                            If Not writer.isfull Then writer.spectrum(Offset, RSSScale) = values
+                        Case DataSinkType.SID
+                            ' SID takes receiver A in dB.
+                            For i = 0 To count - 1
+                                sidvalues(i) = values(i)
+                                If Not LogScale Then sidvalues(i) = RSS.RSSBase.dB(values(i))
+                            Next
+                            sidlog.spectrum = sidvalues
+                    End Select
+                End If
+            End If
+
+            elapsed = Now.Subtract(starttime).TotalMilliseconds
+            If statuscallback IsNot Nothing Then statuscallback(sprintf("SDRPlay.run - %d\p done", CInt(percent * Math.Min(elapsed / StreamingDuration, 1))))
+        Loop
+
+        spec.close()
+        Select Case datasink
+            Case DataSinkType.RSS
+                server.stopall()
+            Case DataSinkType.SPS
+                writer.dateend = DateTime.UtcNow
+                writer.export(obs.data, RSS.RSSBase.datafilename(path, writer.dateobs))
+        End Select
+    End Sub
 End Class

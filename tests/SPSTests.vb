@@ -38,7 +38,7 @@ Public Class SPSTests
         Return New RSS.SPSReader(filename)
     End Function
 
-    Private Shared Function rows(ByVal reader As RSS.SPSReader) As Short()()
+    Friend Shared Function rows(ByVal reader As RSS.SPSReader) As Short()()
         Dim result(reader.naxis1 - 1)() As Short
         For r As Integer = 0 To reader.naxis1 - 1
             result(r) = reader.spectrum
