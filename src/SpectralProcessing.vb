@@ -242,8 +242,9 @@ Public Class SpectralProcessing
 
                 ' Copy the time series into the Fourier buffer.
                 b2 = N << 4
-                ' b2 = 16N bytes, which is 2N doubles, one complex frame.
-                Buffer.BlockCopy(info.buf1b, nf * b2, tb3, 0, b2)
+                ' b2 = 16N bytes, which is 2N doubles, one complex frame. The first k-1 frames are
+                ' already in the buf3 ring.
+                Buffer.BlockCopy(info.buf1b, (nf + k - 1) * b2, tb3, 0, b2)
             End If
 
             If (k > 1) Then

@@ -45,10 +45,7 @@ Public Class MainTests
 
     <Fact>
     Public Sub StreamsToAnRSSClient()
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
+        Dim port As Integer = RSSServerTests.freeport()
         Dim failure As Exception = Nothing
         Dim t As New Threading.Thread(Sub()
                                           Try

@@ -2,12 +2,16 @@ Imports System.Net
 Imports System.Net.Sockets
 
 Public Class RSSServerTests
-    <Fact>
-    Public Sub ScalesClipsAndChecksLengths()
+    Friend Shared Function freeport() As Integer
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()
-        Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        freeport = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
+    End Function
+
+    <Fact>
+    Public Sub ScalesClipsAndChecksLengths()
+        Dim port As Integer = freeport()
         ' Mono starts a WinForms timer only on a thread with a message queue; DoEvents makes one.
         Application.DoEvents()
         Dim server As New RSS.RSSServer(port, 3, 1000, 100000, 0, RSS.ReceiverType.SingleReceiver)
