@@ -45,6 +45,8 @@ Public Class SpectralProcessingTests
         Dim frames() As Byte = toneframes(256, 5, 4).Concat(toneframes(256, 40, 4)).ToArray()
         Dim s(frames.Length \ 2 - 1) As Short
         Buffer.BlockCopy(frames, 0, s, 0, frames.Length)
-        Assert.Equal(psd(256, 4, frames, False), psd(256, 4, s.Select(Function(v) CDbl(v)).ToArray(), False))
+        Dim fromdoubles() As Double = psd(256, 4, s.Select(Function(v) CDbl(v)).ToArray(), False)
+        ' FFTW's measured plans may differ in the last digits.
+        Assert.All(psd(256, 4, frames, False).Zip(fromdoubles, Function(a, b) Math.Abs(a - b) / a), Sub(d) Assert.InRange(d, 0, 0.000001))
     End Sub
 End Class

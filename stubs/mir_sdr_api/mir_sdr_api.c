@@ -1,7 +1,8 @@
 /*
  * Stand-in for the SDRplay RSP receiver and its API library (mir_sdr_api), which cannot be had
  * here. It exports, with the parameter types of SDRPlay.vb's Declare lines, only the calls that
- * SDRPlay.vb makes. mir_sdr_ReadPacket gives a synthetic antenna signal, paced to real time:
+ * SDRPlay.vb makes. mir_sdr_ReadPacket gives a synthetic antenna signal, paced to real time (a
+ * reader more than 50 ms behind loses the samples it missed, as from a full device buffer):
  * for each offset in MIR_SDR_TONES (comma-separated, Hz from the tuned frequency; unset: one
  * tone at +SampleRate/8) a complex tone of amplitude 1000, or the offsets in MIR_SDR_TONES_B
  * (unset: none) while antenna B is selected, plus uniform noise of at most MIR_SDR_NOISE counts
@@ -17,13 +18,21 @@
 #define SAMPLES_PER_PACKET 252
 #define ANTENNA_B 6
 #define MAX_TONES 32
+#define BUFFER_SECONDS 0.05             /* how far a reader may fall behind before samples are lost */
 
 static double fs = 2e6;                 /* sample rate, Hz */
 static unsigned long long count;        /* samples given since Init */
-static struct timespec start;
+static double start;                    /* when sample 0 was due, s */
 static int antenna;
 static int ntones[2];
 static double tones[2][MAX_TONES];
+
+static double now(void)
+{
+    struct timespec t;
+    clock_gettime(CLOCK_MONOTONIC, &t);
+    return t.tv_sec + t.tv_nsec * 1e-9;
+}
 
 static int tonelist(const char *name, double *t, int deflt)
 {
@@ -78,7 +87,7 @@ int mir_sdr_Init(int gRdB, double fsMHz, double rfMHz, int bwType, int ifType, i
     ntones[0] = tonelist("MIR_SDR_TONES", tones[0], 1);
     ntones[1] = tonelist("MIR_SDR_TONES_B", tones[1], 0);
     count = 0;
-    clock_gettime(CLOCK_MONOTONIC, &start);
+    start = now();
     return SUCCESS;
 }
 
@@ -104,8 +113,10 @@ int mir_sdr_ReadPacket(short *xi, short *xq, unsigned int *firstSampleNum, int *
     *grChanged = *rfChanged = *fsChanged = 0;
     count += SAMPLES_PER_PACKET;
 
-    /* Returns when the packet's last sample is due. */
-    due = start.tv_sec + start.tv_nsec * 1e-9 + count / fs;
+    /* Returns when the packet's last sample is due. A reader that fell behind by more than the
+       device's buffer has lost those samples, and the stream goes on from now. */
+    if (now() - (start + count / fs) > BUFFER_SECONDS) start = now() - count / fs;
+    due = start + count / fs;
     t.tv_sec = (time_t)due;
     t.tv_nsec = (long)((due - t.tv_sec) * 1e9);
     clock_nanosleep(CLOCK_MONOTONIC, TIMER_ABSTIME, &t, NULL);
