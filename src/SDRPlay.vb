@@ -681,6 +681,7 @@ Public Class SDRPlay
         Dim starttime As Date = Now
         Dim elapsed As Double = 0
         Dim spectrum() As Double
+        Dim x As Double
         Do While elapsed < StreamingDuration AndAlso Not devconfig.do_exit
             ' Interleaved I and Q; the samples of the last packet past the buffer's end are dropped.
             j = 0
@@ -713,8 +714,9 @@ Public Class SDRPlay
             If j >= 0 Then
                 ' FFTW gives DC first: bin (i + N/2) Mod N is at frequency - SampleRate/2 + i * df.
                 For i = 0 To count - 1
-                    values((j Mod receivers) * count + i) = spectrum((recordindexstart + i + N \ 2) Mod N)
-                    If LogScale Then values((j Mod receivers) * count + i) = RSS.RSSBase.dB(values((j Mod receivers) * count + i))
+                    x = spectrum((recordindexstart + i + N \ 2) Mod N)
+                    If LogScale Then x = RSS.RSSBase.dB(x)
+                    values((j Mod receivers) * count + i) = x
                 Next
             End If
 
