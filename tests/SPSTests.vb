@@ -19,23 +19,19 @@ Public Class SPSTests
         Return Enumerable.Range(0, channels).Select(Function(c) CShort(first + 100 * r + 2 * c)).ToArray()
     End Function
 
-    ' Exports rows 0..rows-1 over 'rows' minutes from start + offset minutes.
-    Private Function writefile(ByVal name As String, ByVal first As Integer, ByVal offset As Integer, Optional ByVal rows As Integer = 4) As String
-        Dim w As New RSS.SPSWriter(rows, 5, False)
+    ' Exports rows 0..3 over 4 minutes from start + offset minutes.
+    Private Function writefile(ByVal name As String, ByVal first As Integer, ByVal offset As Integer) As String
+        Dim w As New RSS.SPSWriter(4, 5, False)
         w.dateobs = start.AddMinutes(offset)
-        w.dateend = w.dateobs.AddMinutes(rows)
+        w.dateend = w.dateobs.AddMinutes(4)
         w.freqcent = 1000000
         w.freqspan = 2000
-        For r As Integer = 0 To rows - 1
+        For r As Integer = 0 To 3
             w.spectrum = row(first, r, 5)
         Next
         Dim obs As New ObservatoryData.observatory With {.f = "Site", .observer = "Me", .location = "Town", .latitude = 52.5, .longitude = -1.25, .timezone = 2}
         w.export(obs, Path.Combine(dir, name))
         Return Path.Combine(dir, name)
-    End Function
-
-    Private Shared Function readall(ByVal filename As String) As RSS.SPSReader
-        Return New RSS.SPSReader(filename)
     End Function
 
     Friend Shared Function rows(ByVal reader As RSS.SPSReader) As Short()()
@@ -53,7 +49,7 @@ Public Class SPSTests
 
     <Fact>
     Public Sub WrittenFileReadsBack()
-        Dim reader As RSS.SPSReader = readall(writefile("a.sps", 0, 0))
+        Dim reader As New RSS.SPSReader(writefile("a.sps", 0, 0))
         Assert.Equal(5, reader.naxis2)
         Assert.Equal(1, reader.receivercount)
         Assert.Equal(1000000.0, reader.freqcent)
@@ -70,7 +66,7 @@ Public Class SPSTests
     Public Sub MergeCommandJoinsTheFilesInOrder()
         Dim a As String = writefile("a.sps", 0, 0), b As String = writefile("b.sps", 1000, 4)
         main.Main({"merge", Path.Combine(dir, "m.sps"), a, b})
-        Dim reader As RSS.SPSReader = readall(Path.Combine(dir, "m.sps"))
+        Dim reader As New RSS.SPSReader(Path.Combine(dir, "m.sps"))
         SameTime(start, reader.dateobs)
         SameTime(start.AddMinutes(8), reader.dateend)
         Dim expected = Enumerable.Range(0, 4).Select(Function(r) row(0, r, 5)).Concat(Enumerable.Range(0, 4).Select(Function(r) row(1000, r, 5)))
@@ -84,7 +80,7 @@ Public Class SPSTests
         Dim m As New RSS.SPSMerge(a, b)
         m.timesegment(2, 5)
         m.export(Nothing, Path.Combine(dir, "t.sps"))
-        Dim reader As RSS.SPSReader = readall(Path.Combine(dir, "t.sps"))
+        Dim reader As New RSS.SPSReader(Path.Combine(dir, "t.sps"))
         SameTime(start.AddMinutes(2), reader.dateobs)
         SameTime(start.AddMinutes(5), reader.dateend)
         Assert.Equal(Enumerable.Range(2, 4).Select(Function(r) row(0, r, 5)).ToArray(), rows(reader))
@@ -92,7 +88,7 @@ Public Class SPSTests
         m = New RSS.SPSMerge(a, b)
         m.frequencysegment(2)
         m.export(Nothing, Path.Combine(dir, "f.sps"))
-        reader = readall(Path.Combine(dir, "f.sps"))
+        reader = New RSS.SPSReader(Path.Combine(dir, "f.sps"))
         Assert.Equal(2, reader.naxis2)
         Assert.Equal(Enumerable.Range(0, 8).Select(Function(r) New Short() {100 * r + 1, 100 * r + 5}).ToArray(), rows(reader))
 
@@ -100,7 +96,7 @@ Public Class SPSTests
         m = New RSS.SPSMerge(a, b)
         m.subtractbackground({2, 3})
         m.export(Nothing, Path.Combine(dir, "s.sps"))
-        Assert.Equal(Enumerable.Range(0, 8).Select(Function(r) Enumerable.Repeat(CShort(100 * r - 250), 5).ToArray()).ToArray(), rows(readall(Path.Combine(dir, "s.sps"))))
+        Assert.Equal(Enumerable.Range(0, 8).Select(Function(r) Enumerable.Repeat(CShort(100 * r - 250), 5).ToArray()).ToArray(), rows(New RSS.SPSReader(Path.Combine(dir, "s.sps"))))
     End Sub
 
     <Fact>
@@ -110,6 +106,6 @@ Public Class SPSTests
             w.spectrum = row(0, r, 5)
         Next
         w.export(New ObservatoryData.observatory With {.f = "", .observer = "", .location = ""}, Path.Combine(dir, "c.sps"))
-        Assert.Equal(Enumerable.Range(2, 3).Select(Function(r) row(0, r, 5)).ToArray(), rows(readall(Path.Combine(dir, "c.sps"))))
+        Assert.Equal(Enumerable.Range(2, 3).Select(Function(r) row(0, r, 5)).ToArray(), rows(New RSS.SPSReader(Path.Combine(dir, "c.sps"))))
     End Sub
 End Class

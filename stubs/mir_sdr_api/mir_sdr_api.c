@@ -115,7 +115,8 @@ int mir_sdr_ReadPacket(short *xi, short *xq, unsigned int *firstSampleNum, int *
 
     /* Returns when the packet's last sample is due. A reader that fell behind by more than the
        device's buffer has lost those samples, and the stream goes on from now. */
-    if (now() - (start + count / fs) > BUFFER_SECONDS) start = now() - count / fs;
+    due = now();
+    if (due - (start + count / fs) > BUFFER_SECONDS) start = due - count / fs;
     due = start + count / fs;
     t.tv_sec = (time_t)due;
     t.tv_nsec = (long)((due - t.tv_sec) * 1e9);
