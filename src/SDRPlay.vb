@@ -693,24 +693,9 @@ Public Class SDRPlay
                     j += 2
                 Next
             End While
-            slot = calls Mod threads
-            Buffer.BlockCopy(frame, 0, bytebuf(slot), 0, bytebuf(slot).Length)
-            spectrum = spec.run(bytebuf(slot), results(slot))
-            ' j is the call whose frames the returned spectrum holds.
-            j = calls - threads + 1
-            calls += 1
-
-            If SwitchedAntennas Then
-                If calls Mod 2 = 0 Then
-                    Antenna = mir_sdr_RSPII_AntennaSelectT.mir_sdr_RSPII_ANTENNA_A
-                Else
-                    Antenna = mir_sdr_RSPII_AntennaSelectT.mir_sdr_RSPII_ANTENNA_B
-                End If
-                For i = 1 To CInt(Math.Ceiling(switchedpausesamples / samplesperpacket))
-                    mir_sdr_ReadPacket(xi, xq, firstsample, grchanged, rfchanged, fschanged)
-                Next
-            End If
-
+            ' The spectrum spec.run returned last call is spec.Latency calls old and its worker's
+            ' time is up; j is the call whose frames it holds.
+            j = calls - spec.Latency
             If j >= 0 Then
                 ' FFTW gives DC first: bin (i + N/2) Mod N is at frequency - SampleRate/2 + i * df.
                 For i = 0 To count - 1
@@ -747,6 +732,22 @@ Public Class SDRPlay
                             sidlog.spectrum = sidvalues
                     End Select
                 End If
+            End If
+
+            slot = calls Mod threads
+            Buffer.BlockCopy(frame, 0, bytebuf(slot), 0, bytebuf(slot).Length)
+            spectrum = spec.run(bytebuf(slot), results(slot))
+            calls += 1
+
+            If SwitchedAntennas Then
+                If calls Mod 2 = 0 Then
+                    Antenna = mir_sdr_RSPII_AntennaSelectT.mir_sdr_RSPII_ANTENNA_A
+                Else
+                    Antenna = mir_sdr_RSPII_AntennaSelectT.mir_sdr_RSPII_ANTENNA_B
+                End If
+                For i = 1 To CInt(Math.Ceiling(switchedpausesamples / samplesperpacket))
+                    mir_sdr_ReadPacket(xi, xq, firstsample, grchanged, rfchanged, fschanged)
+                Next
             End If
 
             elapsed = Now.Subtract(starttime).TotalMilliseconds

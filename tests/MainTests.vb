@@ -131,7 +131,7 @@ Public Class MainTests
 
     <Fact>
     Public Sub FilterBankUsesTheShippedTaps()
-        For Each row As Short() In spsrows("pfb", "True", "k", "4", "framesize", "256", "channels", "0 255", "filterpath", AppDomain.CurrentDomain.BaseDirectory)
+        For Each row As Short() In spsrows("pfb", "True", "k", "4", "threads", "1", "framesize", "256", "channels", "0 255", "filterpath", AppDomain.CurrentDomain.BaseDirectory)
             Assert.Equal(160, highest(row))
         Next
     End Sub
