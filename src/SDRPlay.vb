@@ -622,8 +622,8 @@ Public Class SDRPlay
 
     ''' <summary>
     ''' Streams spectra from the device to the sink that datasink names, for StreamingDuration ms or
-    ''' until devconfig.do_exit is set. A spectrum comes back from spec threads - 1 calls after its
-    ''' frames went in, so the first threads - 1 calls give nothing to send.
+    ''' until devconfig.do_exit is set. A spectrum is sent spec.Latency (threads) calls after its
+    ''' frames went in, so the first threads calls give nothing to send.
     ''' </summary>
     Public Sub run(ByRef devconfig As rspConfig, ByVal obs As ObservatoryData, ByVal inttime As Double, ByVal threads As Integer, ByVal port As Integer, ByVal path As String, ByVal tapspath As String)
         Dim kf As Integer = 1
