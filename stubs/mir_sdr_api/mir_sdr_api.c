@@ -21,6 +21,7 @@
 #define BUFFER_SECONDS 0.05             /* how far a reader may fall behind before samples are lost */
 
 static double fs = 2e6;                 /* sample rate, Hz */
+static double noise;                    /* most counts of noise */
 static unsigned long long count;        /* samples given since Init */
 static double start;                    /* when sample 0 was due, s */
 static int antenna;
@@ -86,6 +87,7 @@ int mir_sdr_Init(int gRdB, double fsMHz, double rfMHz, int bwType, int ifType, i
     *samplesPerPacket = SAMPLES_PER_PACKET;
     ntones[0] = tonelist("MIR_SDR_TONES", tones[0], 1);
     ntones[1] = tonelist("MIR_SDR_TONES_B", tones[1], 0);
+    noise = getenv("MIR_SDR_NOISE") ? atof(getenv("MIR_SDR_NOISE")) : 20;
     count = 0;
     start = now();
     return SUCCESS;
@@ -93,8 +95,6 @@ int mir_sdr_Init(int gRdB, double fsMHz, double rfMHz, int bwType, int ifType, i
 
 int mir_sdr_ReadPacket(short *xi, short *xq, unsigned int *firstSampleNum, int *grChanged, int *rfChanged, int *fsChanged)
 {
-    const char *s = getenv("MIR_SDR_NOISE");
-    double noise = s ? atof(s) : 20;
     int b = antenna == ANTENNA_B, i, k;
     double due;
     struct timespec t;
