@@ -9,16 +9,34 @@ Public Class Module1Tests
     <InlineData("%x %X %#x", "ff FF 0xff", 255, 255, 255)>
     <InlineData("%o", "10", 8, Nothing, Nothing)>
     <InlineData("%f|%4.1f|%4.1f", "3.141593|12.3| 2.0", 3.14159265, 12.345, 2.0)>
+    <InlineData("%d %f %10f", "-5 -1.500000   3.141593", -5, -1.5, 3.14159265)>
     <InlineData("%d\p\nx", "100%" & vbCrLf & "x", 100, Nothing, Nothing)>
     Public Sub SprintfFormats(ByVal format As String, ByVal expected As String, ByVal a As Object, ByVal b As Object, ByVal c As Object)
         Dim values As Object() = {a, b, c}.Where(Function(v) v IsNot Nothing).ToArray()
         Assert.Equal(expected, sprintf(format, values))
     End Sub
 
+    ' Runs a on this thread as on a machine whose decimal separator is a comma.
+    Friend Shared Sub OnACommaLocale(ByVal a As Action)
+        Dim was As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            a()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = was
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SprintfReadsTheWidthAsWrittenOnACommaLocale()
+        OnACommaLocale(Sub() Assert.Equal(4, sprintf("%4.1f", 2.0).Length))
+    End Sub
+
     <Fact>
     Public Sub CFormattingPadsTheFirstSpecifier()
         Assert.Equal("ch0007 MHz", CFormatting("ch%4d MHz", 7))
         Assert.Equal("ff", CFormatting("%x", 255))
+        Assert.Equal("10", CFormatting("%o", 8))
         Assert.Equal("7", CFormatting("%d", 7))
         Assert.Equal("no spec", CFormatting("no spec", 7))
     End Sub

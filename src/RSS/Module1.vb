@@ -153,7 +153,7 @@ Module Module1
         If n = s.Length - 1 Then
             Return s.Substring(0, n)
         End If
-        Return s.Substring(0, n) & removechars(s.Substring(n + 1), ch)
+        Return s.Substring(0, n) & removechars(s.Substring(n + ch.Length), ch)
     End Function
 
     Public Function noperiod(ByRef s As String) As String
@@ -253,7 +253,7 @@ Module Module1
             If discard Then s = ""
         End If
         ' Escaped "\\" and "\n" in the contents become a backslash and an LF.
-        t = t.Replace("\\", "\").Replace("\n", vbLf)
+        t = Text.RegularExpressions.Regex.Replace(t, "\\[\\n]", Function(m) If(m.Value = "\\", "\", vbLf))
         Return t
     End Function
     ''' <summary>
@@ -458,6 +458,8 @@ Module Module1
             ' h and x both give lower-case hexadecimal through Format's "x".
             Case "h", "x"
                 result = Format(val, "x")
+            Case "o"
+                result = Oct(val)
             Case Else ' for no match or NULL throw exception
                 Throw New ArgumentException("Scripting.CFormatting - invalid or no formatting character: " & fmtchar)
         End Select
@@ -614,7 +616,7 @@ Module Module1
                 s1 = flags.Replace("+", "").Replace("-", "").Replace(" ", "").Replace("#", "")
                 If s1.StartsWith("0") Then fillchar = "0"c
                 ' Width and precision come from one number: "8.3" gives width 8 and precision 3.
-                If s1 <> "" Then width = Math.Floor(CDbl(s1))
+                If s1 <> "" Then width = Math.Floor(Val(s1))
                 ' One position is taken off the width, where there is one, to leave room for the '+'
                 ' sign added later.
                 If pluswith AndAlso width > 0 Then width -= 1
@@ -660,6 +662,9 @@ Module Module1
                             ' Precision p builds the custom format "0." followed by p zeros, e.g.
                             ' ".2" gives "0.00".
                             d0 &= Space(precision).Replace(" "c, "0"c)
+                        ElseIf precision < 0 Then
+                            ' With no precision given, six decimals as without flags.
+                            d0 = "0.000000"
                         End If
                         Dim d As Double = Math.Abs(CDbl(values(n - 1)))
                         u2 = d.ToString(d0)
@@ -669,7 +674,7 @@ Module Module1
             If fillchar = "0"c Then u2 = u2.PadLeft(width, fillchar)
             'add 0x if required
             u2 = add & u2
-            If k > 0 Then
+            If k > 0 OrElse "dif".Contains(fmtchar) Then
                 ' A String value skips the sign checks, because the late-bound comparison with 0
                 ' below would try to convert the text to a number.
                 If values(n - 1).GetType.Name = "String" Then GoTo skip
