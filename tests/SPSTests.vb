@@ -60,6 +60,16 @@ Public Class SPSTests
         SameTime(start, reader.dateobs)
         SameTime(start.AddMinutes(4), reader.dateend)
         Assert.Equal(Enumerable.Range(0, 4).Select(Function(r) row(0, r, 5)).ToArray(), rows(reader))
+
+        ' Frequencies with decimals read the same on a comma-locale machine.
+        Dim file As String = writefile("d.sps", 0, 0)
+        Dim latin1 As Text.Encoding = Text.Encoding.GetEncoding(28591)
+        IO.File.WriteAllBytes(file, latin1.GetBytes(latin1.GetString(IO.File.ReadAllBytes(file)).Replace("LOWF999000", "LOWF999.75").Replace("HIF1001000", "HIF1000.25")))
+        Module1Tests.OnACommaLocale(Sub()
+                                        reader = New RSS.SPSReader(file)
+                                        Assert.Equal({1000.0, 0.5}, {reader.freqcent, reader.freqspan})
+                                        reader.close()
+                                    End Sub)
     End Sub
 
     <Fact>
@@ -97,6 +107,28 @@ Public Class SPSTests
         m.subtractbackground({2, 3})
         m.export(Nothing, Path.Combine(dir, "s.sps"))
         Assert.Equal(Enumerable.Range(0, 8).Select(Function(r) Enumerable.Repeat(CShort(100 * r - 250), 5).ToArray()).ToArray(), rows(New RSS.SPSReader(Path.Combine(dir, "s.sps"))))
+
+        ' A difference beyond the Short range is clamped to it.
+        m = New RSS.SPSMerge(writefile("lo.sps", -32000, 0), writefile("hi.sps", 31600, 4))
+        m.subtractbackground({0, 1})
+        m.export(Nothing, Path.Combine(dir, "c.sps"))
+        Assert.Equal(Enumerable.Repeat(32767S, 5), rows(New RSS.SPSReader(Path.Combine(dir, "c.sps"))).Last())
+
+        ' Cancelling the file dialog merges and exports nothing.
+        AddHandler Application.Idle, AddressOf closeforms
+        Try
+            m = New RSS.SPSMerge()
+        Finally
+            RemoveHandler Application.Idle, AddressOf closeforms
+        End Try
+        m.export(Nothing, Path.Combine(dir, "none.sps"))
+        Assert.False(IO.File.Exists(Path.Combine(dir, "none.sps")))
+    End Sub
+
+    Private Shared Sub closeforms(ByVal sender As Object, ByVal e As EventArgs)
+        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+            f.Close()
+        Next
     End Sub
 
     <Fact>

@@ -25,7 +25,7 @@ Public Class SPSMerge
                 For j = 0 To .naxis2 - 1
                     ' The difference is computed as Integer, so it is clamped to the Short range
                     ' before CShort narrows it back.
-                    row(j) = CShort(Math.Max(-32768, Math.Min(row(j) - s(j), 32767)))
+                    row(j) = CShort(Math.Max(-32768, Math.Min(CInt(row(j)) - s(j), 32767)))
                 Next
             Next
         End With
@@ -107,6 +107,8 @@ Public Class SPSMerge
                 .ShowDialog()
                 filenames = ofd.FileNames
             End With
+            ' Nothing is merged, or exported, when the dialog is cancelled.
+            If UBound(filenames) < 0 Then Return
         End If
 
         ' reader is declared outside the loop so the last file's header is still there afterwards.
@@ -122,10 +124,13 @@ Public Class SPSMerge
                     ' file.
                     writer.naxis1 += .naxis1
                 End If
-                Do While Not writer.isfull
-                    writer.spectrum = .spectrum
-                Loop
-                reader.close()
+                Try
+                    Do While Not writer.isfull
+                        writer.spectrum = .spectrum
+                    Loop
+                Finally
+                    reader.close()
+                End Try
             End With
         Next
         With writer
@@ -148,7 +153,7 @@ Public Class SPSMerge
     End Sub
 
     Public Sub export(obs As ObservatoryData.observatory, Optional filename As String = Nothing, Optional path As String = Nothing)
-        writer.export(obs, filename, path)
+        If writer IsNot Nothing Then writer.export(obs, filename, path)
     End Sub
 
 End Class

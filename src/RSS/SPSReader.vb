@@ -70,8 +70,8 @@ Namespace RSS
                 ' The prefixes skipped are SWEEPS, LOWF, HIF, STEPS, RCVR and COLORRES. The
                 ' DUALSPECFILE entry is not used.
                 naxis1 = CInt(p(0).Substring(6))
-                t1 = CDbl(p(1).Substring(4))
-                t2 = CDbl(p(2).Substring(3))
+                t1 = Val(p(1).Substring(4))
+                t2 = Val(p(2).Substring(3))
                 freqcent = 0.5 * (t1 + t2)
                 freqspan = t2 - t1
                 naxis2 = CInt(p(3).Substring(5))

@@ -232,9 +232,12 @@ Namespace RSS
 
             ' WriteHeader must run before WriteData because it may shrink naxis1.
             OpenFile(filename, path)
-            WriteHeader(obs)
-            WriteData()
-            close()
+            Try
+                WriteHeader(obs)
+                WriteData()
+            Finally
+                close()
+            End Try
 
         End Sub
         ''' <summary>
