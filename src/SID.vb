@@ -55,11 +55,7 @@ Public Class SID
         If Not path Is Nothing Then filename = My.Computer.FileSystem.CombinePath(path, filename)
 
         'Combine station IDs
-        Dim idstring As String = "# StationId = " & freqs(0)(0).ToString()
-        Dim i As Integer
-        For i = 1 To freqs.Length - 1
-            idstring &= " " & freqs(i)(0).ToString()
-        Next
+        Dim idstring As String = "# StationId = " & stationids
 
         Dim h As String
         With obs
@@ -98,8 +94,8 @@ Public Class SID
     WriteOnly Property spectrum() As Double()
         Set(ByVal value() As Double)
             Dim d As DateTime = DateTime.UtcNow
-            ' Starts a new file when the UTC day of year passes the start day.
-            If (d.DayOfYear > starttime.DayOfYear) Then newfile()
+            ' Starts a new file when the UTC date passes the start date.
+            If (d.Date > starttime.Date) Then newfile()
             Dim s As String = d.ToString(dateformat)
             Dim bgl, v As Double
             Dim i As Integer
@@ -122,7 +118,7 @@ Public Class SID
                     ' background gives a negative sum.
                     v = v + (10.0 ^ (0.1 * value(i)) - bgl)
                 Next i
-                s &= ", " & v.ToString("0.0####")
+                s &= ", " & v.ToString("0.0####", Globalization.CultureInfo.InvariantCulture)
             Next
 
             ' True appends, so each spectrum adds one line under the header.

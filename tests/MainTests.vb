@@ -98,9 +98,10 @@ Public Class MainTests
 
     <Fact>
     Public Sub WritesASIDLog()
-        runmain("datasink", "SID", "sid", "ON 1125000 20000; OFF 800000 20000", "sidbackground", "1300000 1400000", "logscale", "False")
+        ' On a comma-locale machine too, each value is one field of the line.
+        Module1Tests.OnACommaLocale(Sub() runmain("datasink", "SID", "sid", "ON 1125000 20000; OFF 800000 20000", "sidbackground", "1300000 1400000", "logscale", "False"))
         Dim lines() As String = File.ReadAllLines(Directory.GetFiles(dir, "*SID.csv").Single())
-        Assert.Contains("# StationId = 1125000 800000", lines)
+        Assert.Contains("# StationId = ON OFF", lines)
         Dim data = lines.Where(Function(x) Not x.StartsWith("#")).ToArray()
         Assert.InRange(data.Length, 3, 8)
         For Each line As String In data
@@ -108,6 +109,15 @@ Public Class MainTests
             Assert.Equal(3, v.Length)
             Assert.True(CDbl(v(1)) > 1000 * Math.Abs(CDbl(v(2))), line)
         Next
+    End Sub
+
+    <Fact>
+    Public Sub SIDLogStartsANewFileOnANewUTCDate()
+        Dim sid As New SID(0, 100000, 1001, dir, 0.5, New ObservatoryData(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SDRPlay2RSS.xml"))))
+        ' Started in the last hour of the year before.
+        sid.starttime = New DateTime(DateTime.UtcNow.Year - 1, 12, 31, 23, 0, 0)
+        sid.spectrum = New Double(1000) {}
+        Assert.Equal(DateTime.UtcNow.Date, sid.starttime.Date)
     End Sub
 
     <Fact>
