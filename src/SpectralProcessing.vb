@@ -154,7 +154,7 @@ Public Class SpectralProcessing
             row = taps(m)
             For ti = 0 To N - 1
                 j = j + 1
-                row(ti) = sa(j)
+                row(ti) = Val(sa(j))
                 If (Math.Abs(row(ti)) > mi) Then mi = Math.Abs(row(ti))
             Next ti
         Next m
@@ -277,7 +277,7 @@ Public Class SpectralProcessing
             ' Compute an FFT
             ix = (ix + 1) Mod k
             Dim fftwplan As IntPtr = info.fftwplan
-            fftwf.execute(fftwplan)
+            fftw.execute(fftwplan)
             For j = 0 To imax
                 Dim jj As Integer = j << 1
                 Dim b4 As Double = buf5(jj)                ' Get i
@@ -353,7 +353,7 @@ Public Class SpectralProcessing
         Return (info(currentthread).buf6)
     End Function
 
-    Public Sub finalize()
+    Protected Overrides Sub Finalize()
         close()
         MyBase.Finalize()
         Return
@@ -368,6 +368,8 @@ Public Class SpectralProcessing
             fftwhin(i).Free()
             fftwhout(i).Free()
         Next
+        ' Closed once: the finalizer must not destroy the plans again.
+        GC.SuppressFinalize(Me)
     End Sub
 
     ''' <summary>
