@@ -358,9 +358,6 @@ Public Class SDRPlay
 
     Public Sub New(ByVal frequencyin As Double, ByVal bw As mir_sdr_Bw_MHzT, ByVal samplerateval As Double, ByVal framesize As Integer, ByRef devconfig As rspConfig, Optional ByVal sa As Boolean = False, Optional ByVal scb As changecontroltextdelegate = Nothing)
         SwitchedAntennas = sa
-        ' hwver is still 0 at this point, so this assignment takes the Case Else branch of
-        ' Antenna, whatever the hardware turns out to be.
-        Antenna = devconfig.antennaSelect
 
 
         Dim err As mir_sdr_ErrT
@@ -397,9 +394,10 @@ Public Class SDRPlay
             hwver = 1
         End Try
 
-        ' Bias-tee and notch settings all branch on hwver, so they must run after it is read and
-        ' before the device is uninitialised below.
+        ' Bias-tee, antenna and notch settings all branch on hwver, so they must run after it is
+        ' read and before the device is uninitialised below.
         BiasT = devconfig.biasT
+        Antenna = devconfig.antennaSelect
 
         ' V2.06 Notch filters are disabled by default
         notchfilter = devconfig.rsp2notchEnable
@@ -448,7 +446,7 @@ Public Class SDRPlay
     ''' <summary>
     ''' Uninit runs when the object is finalized, and its result is ignored.
     ''' </summary>
-    Public Sub Finalize()
+    Protected Overrides Sub Finalize()
         mir_sdr_Uninit()
         MyBase.Finalize()
     End Sub

@@ -77,7 +77,7 @@ Namespace RSS
         Public Sub BASHandler(ByVal u As IAsyncResult)
             Dim listener As System.Net.Sockets.TcpListener = CType(u.AsyncState, Net.Sockets.TcpListener)
             clientSocket = listener.EndAcceptSocket(u)
-            clientSocket.Blocking = False
+            clientSocket.Blocking = True
             printf("Client connected completed")
             clientConnected.Set()
             Dim p() As Byte = IntroByte()
