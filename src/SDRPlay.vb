@@ -439,7 +439,7 @@ Public Class SDRPlay
         If r <> mir_sdr_ErrT.mir_sdr_Success Then Throw New System.ArgumentException(sprintf("SDRPlay.run - Failed to open SDRplay RSP device."))
         ' One-shot DC offset correction is applied at open, independent of the DCCorrection
         ' property.
-        mir_sdr_SetDcMode(DCOffsetCorrectionMode.oneshot, 0) ' only do the one-time DC offset correction if disabled
+        mir_sdr_SetDcMode(DCOffsetCorrectionMode.oneshot, EnableDisable.disable) ' only do the one-time DC offset correction if disabled
         mir_sdr_SetDcTrackTime(63)
     End Sub
 
@@ -575,21 +575,21 @@ Public Class SDRPlay
             Return gr
         End Get
         Set(ByVal value As Integer) '  use LNA setting to interpret this value
-            Dim filla As Integer
-            Dim fillb As Integer
+            Dim lnastate As Integer
+            Dim grdbsystem As Integer
             Select Case lna
-                Case lnaoptions.onsetting : filla = 1
-                Case lnaoptions.offsetting : filla = 0
+                Case lnaoptions.onsetting : lnastate = 1
+                Case lnaoptions.offsetting : lnastate = 0
                 Case lnaoptions.currentsetting
                     Select Case lnasetting
-                        Case lnaoptions.onsetting : filla = 1
-                        Case lnaoptions.offsetting : filla = 0
+                        Case lnaoptions.onsetting : lnastate = 1
+                        Case lnaoptions.offsetting : lnastate = 0
                     End Select
             End Select
-            ' filla carries the LNA state (1 on, 0 off) to the API, and fillb receives the system
-            ' gain reduction the API reports back, which is printed only on success. If the
-            ' setting is neither on nor off, filla stays 0.
-            Dim err As mir_sdr_ErrT = mir_sdr_SetGrAltMode(value, filla, fillb, 1, 0)
+            ' lnastate carries the LNA state (1 on, 0 off) to the API, and grdbsystem receives the
+            ' system gain reduction the API reports back, which is printed only on success. If the
+            ' setting is neither on nor off, lnastate stays 0.
+            Dim err As mir_sdr_ErrT = mir_sdr_SetGrAltMode(value, lnastate, grdbsystem, 1, 0)
             ' On failure the error is only printed and nothing is thrown, so gr and lnasetting
             ' keep their previous values.
             If err <> mir_sdr_ErrT.mir_sdr_Success Then
@@ -606,7 +606,7 @@ Public Class SDRPlay
                     Case mir_sdr_ErrT.mir_sdr_AlreadyInitialised
                 End Select
             Else
-                Debug.Print("SDRPlay.GainReduction - before " & gr.ToString & " set " & value.ToString & " actual" & fillb.ToString)
+                Debug.Print("SDRPlay.GainReduction - before " & gr.ToString & " set " & value.ToString & " actual" & grdbsystem.ToString)
                 gr = value
                 ' Only an explicit on or off is remembered. currentsetting leaves lnasetting
                 ' unchanged, so later calls keep using it.
