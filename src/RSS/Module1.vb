@@ -284,7 +284,7 @@ Module Module1
         ' untouched.
         If IsNothing(s) OrElse s = "" Then Return ""
         Dim t As String = s
-        Dim r, v As String
+        Dim r As String
         If after <> "" Then
             If t.Contains(after) Then
                 t = t.Substring(t.IndexOf(after) + after.Length)
@@ -568,7 +568,7 @@ Module Module1
         Dim n, i, j, k, m As Integer
         Dim fmtchar As Char
         Dim flags As String
-        Dim leftalign, positive As Boolean
+        Dim leftalign As Boolean
         Dim fillchar As Char
         Dim width As Integer
         Dim precision As Integer

@@ -80,7 +80,6 @@ Namespace RSS
             clientSocket.Blocking = True
             printf("Client connected completed")
             clientConnected.Set()
-            Dim p() As Byte = IntroByte()
             clientSocket.Send(IntroByte())
         End Sub
         Function IntroString() As String

@@ -20,12 +20,11 @@ Public Class SPSMerge
                 s(j) = avg(j) * daverage
             Next
             For k = 0 To .naxis1 - 1
-                Dim avgk As Single = 0.0
                 Dim row() As Short = .data(k)
                 For j = 0 To .naxis2 - 1
                     ' The difference is computed as Integer, so it is clamped to the Short range
                     ' before CShort narrows it back.
-                    row(j) = CShort(Math.Max(-32768, Math.Min(CInt(row(j)) - s(j), 32767)))
+                    row(j) = CShort(Math.Max(Short.MinValue, Math.Min(CInt(row(j)) - s(j), Short.MaxValue)))
                 Next
             Next
         End With

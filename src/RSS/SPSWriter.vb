@@ -179,7 +179,7 @@ Namespace RSS
                 descrlen += s(k).Length
             Next
             ' The extra 8 counts the 255 byte written after each of the eight strings.
-            binWriter.Write(CInt(descrlen + 8))
+            binWriter.Write(descrlen + 8)
             For k As Integer = 0 To s.Length - 1
                 binWriter.Write(s(k).ToCharArray)
                 binWriter.Write(ff)
